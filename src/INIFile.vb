@@ -258,9 +258,10 @@ Public Class INIFile
             s = FindSection(SectionName)
 
         Catch ex As SectionNotFoundException
-            ' A new section is appended at the end of the list.
+            ' A new named section is appended at the end of the list. A new unnamed section goes
+            ' first, because it is written without a header.
             s = New Section(SectionName)
-            Sections.Add(s)
+            If SectionName Is Nothing Then Sections.Insert(0, s) Else Sections.Add(s)
         End Try
         Try
             k = s.FindKey(KeyName)
