@@ -356,12 +356,12 @@ Public Class INIFile
         If NewName Is Nothing Then
             ' Clearing a name keeps the unnamed section at index 0. If the first section is named,
             ' this section is moved to the front. Otherwise its keys are appended to the existing
-            ' unnamed section and it is removed.
+            ' unnamed section and it is removed, unless it is that unnamed section.
             If Sections(0).Name IsNot Nothing Then
                 Sections.Remove(s)
                 Sections.Insert(0, s)
                 s.Name = Nothing
-            Else
+            ElseIf Sections(0) IsNot s Then
                 Sections(0).Keys.AddRange(s.Keys)
                 Sections.Remove(s)
             End If

@@ -217,6 +217,7 @@ Public Class INIFileTests : Implements IDisposable
         Assert.Equal({Nothing, "A"}, ini.Sections.Select(Function(s) s.Name))
         Assert.Equal("2", ini.GetValue(Nothing, "b"))
         ini.RenameSection("A", Nothing)
+        ini.RenameSection(Nothing, Nothing)
         Assert.Single(ini.Sections)
         Assert.Equal(String.Join(NL, "b=2", "a=1", "", ""), ini.Contents)
     End Sub
