@@ -232,8 +232,8 @@ Public Class INIFile
     Public Shared Function GetValue(ByVal SectionName As String, ByVal KeyName As String, _
                                 ByVal FileName As String) As String
         ' Each call reads and parses the whole file, and nothing is cached between calls.
-        Dim i As New INIFile(FileName)
-        Return i.GetValue(SectionName, KeyName)
+        Dim ini As New INIFile(FileName)
+        Return ini.GetValue(SectionName, KeyName)
     End Function
 
     ''' <summary>
