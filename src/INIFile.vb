@@ -452,8 +452,8 @@ Public Class INIFile
             Sections.Clear()
             If String.IsNullOrEmpty(value) Then Return
             Using s As New IO.StringReader(value)
-                Dim currentLine As String = s.ReadLine().Trim
-                Dim line As String = currentLine.Trim
+                Dim currentLine As String = s.ReadLine()
+                Dim line As String
                 Dim currentSect As Section = Nothing
                 Do
                     line = currentLine.Trim
